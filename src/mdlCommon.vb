@@ -64,6 +64,8 @@ Public Module mdlCommon
             s.Close()
             Return jsonResponse
         Catch ex As Exception
+            ' A rejected (expired) token is dropped, so the next call logs in again
+            If TryCast(TryCast(ex, WebException)?.Response, HttpWebResponse)?.StatusCode = HttpStatusCode.Unauthorized Then gToken = ""
             Throw (ex)
         End Try
     End Function
@@ -127,7 +129,7 @@ Public Module mdlCommon
         Try
             Dim rs As New API.OutXoaHoaDon
             Dim url As String = "http://invoice.example/api/Invoice/xoaboHD"
-            Dim Json As String = "{""inv_InvoiceAuth_id"":""" + inv_InvoiceAuth_id + """,""inv_InvoiceAuth_id"":""" + inv_InvoiceAuth_id + """,""sovb"":""" + sovb + """,""ngayvb"":""" + ngayvb + """,""ghi_chu"":""" + ghi_chu + """}"
+            Dim Json As String = Newtonsoft.Json.JsonConvert.SerializeObject(New With {inv_InvoiceAuth_id, sovb, ngayvb, ghi_chu})
             Dim resp As String = GetApi(url, Json)
             rs = Newtonsoft.Json.JsonConvert.DeserializeObject(Of API.OutXoaHoaDon)(resp)
             Return rs

@@ -15,7 +15,13 @@ Public Module InvoiceServer
         listener.Start()
         Dim loopThread As New Threading.Thread(Sub()
                                                    Do
-                                                       Answer(listener.GetContext())
+                                                       Dim context = listener.GetContext()
+                                                       Try
+                                                           Answer(context)
+                                                       Catch ' a body that is not JSON
+                                                           context.Response.StatusCode = 400
+                                                           context.Response.Close()
+                                                       End Try
                                                    Loop
                                                End Sub) With {.IsBackground = True}
         loopThread.Start()

@@ -91,6 +91,9 @@ Public Class ServiceTests
         Assert.True(XoaHoaDon(created.inv_InvoiceAuth_id, "01/BB", "15/12/2026", "Huy").ok)
         Assert.Contains("cancelled (01/BB 15/12/2026: Huy)", Preview(created.inv_InvoiceAuth_id))
         Assert.False(XoaHoaDon("no-such-id", "01/BB", "15/12/2026", "Huy").ok)
+        Dim other = TaoHoaDon(NewInvoice("Công ty A"))
+        Assert.True(XoaHoaDon(other.inv_InvoiceAuth_id, "01\BB", "15/12/2026", "Huy ""gấp""").ok)
+        Assert.Contains("cancelled (01\BB 15/12/2026: Huy &quot;gấp&quot;)", Preview(other.inv_InvoiceAuth_id))
     End Sub
 
     <Fact>
@@ -109,10 +112,11 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
-    Public Sub ABogusTokenMakesTaoHoaDonThrow()
-        gToken = "bogus"
+    Public Sub ARejectedTokenMakesTaoHoaDonThrowAndTheNextCallLogsInAgain()
+        gToken = "expired"
         Try
             Assert.Throws(Of WebException)(Function() TaoHoaDon(NewInvoice("Công ty A")))
+            Assert.True(TaoHoaDon(NewInvoice("Công ty A")).ok)
         Finally
             gToken = ""
         End Try
