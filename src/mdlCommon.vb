@@ -51,7 +51,7 @@ Public Module mdlCommon
             req.Method = "POST"
             req.ContentType = "application/json"
             req.ContentLength = byteArray.Length
-            req.Headers.Add("Authorization: Bear " + gToken + ";VP")
+            req.Headers.Add("Authorization: Bear " + gToken + ";" + gMaDonVi)
             Dim dataStream As Stream = req.GetRequestStream()
             dataStream.Write(byteArray, 0, byteArray.Length)
             dataStream.Flush()
