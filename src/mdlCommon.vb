@@ -29,7 +29,7 @@ Public Module mdlCommon
             Dim jsonResponse As String = sr.ReadToEnd()
             sr.Close()
             s.Close()
-            Dim token As New API.Token
+            Dim token As API.Token
             token = Newtonsoft.Json.JsonConvert.DeserializeObject(Of API.Token)(jsonResponse)
             If (IsNothing(token)) Then
                 gToken = ""
@@ -71,7 +71,7 @@ Public Module mdlCommon
     End Function
     Public Function TaoHoaDon(obj As API.InputTaoHoaDonDienTu) As API.OutputHoaDonDienTu
         Try
-            Dim rs As New API.OutputHoaDonDienTu
+            Dim rs As API.OutputHoaDonDienTu
             Dim url As String = "http://invoice.example/api/InvoiceAPI/Save"
             Dim Json As String = Newtonsoft.Json.JsonConvert.SerializeObject(obj)
             Dim resp As String = GetApi(url, Json)
@@ -83,7 +83,7 @@ Public Module mdlCommon
     End Function
     Public Function TaoHoaDonSign(obj As API.InputTaoHoaDonDienTu) As API.OutputHoaDonDienTu
         Try
-            Dim rs As New API.OutputHoaDonDienTu
+            Dim rs As API.OutputHoaDonDienTu
             Dim url As String = "http://invoice.example/api/InvoiceAPI/SaveSign"
             Dim Json As String = Newtonsoft.Json.JsonConvert.SerializeObject(obj)
             Dim resp As String = GetApi(url, Json)
@@ -103,7 +103,7 @@ Public Module mdlCommon
     End Sub
     Public Function TaoHoaDonThayThe(obj As API.InputTaoHoaDonThayThe) As API.OutputHoaDonDienTu
         Try
-            Dim rs As New API.OutputHoaDonDienTu
+            Dim rs As API.OutputHoaDonDienTu
             Dim url As String = "http://invoice.example/api/InvoiceAPI/ThayThe"
             Dim Json As String = Newtonsoft.Json.JsonConvert.SerializeObject(obj)
             Dim resp As String = GetApi(url, Json)
@@ -115,7 +115,7 @@ Public Module mdlCommon
     End Function
     Public Function SuaHoaDon(obj As API.InputTaoHoaDonDienTu) As API.OutputHoaDonDienTu
         Try
-            Dim rs As New API.OutputHoaDonDienTu
+            Dim rs As API.OutputHoaDonDienTu
             Dim url As String = "http://invoice.example/api/InvoiceAPI/Save"
             Dim Json As String = Newtonsoft.Json.JsonConvert.SerializeObject(obj)
             Dim resp As String = GetApi(url, Json)
@@ -127,7 +127,7 @@ Public Module mdlCommon
     End Function
     Public Function XoaHoaDon(inv_InvoiceAuth_id As String, ByVal sovb As String, ByVal ngayvb As String, ghi_chu As String) As API.OutXoaHoaDon
         Try
-            Dim rs As New API.OutXoaHoaDon
+            Dim rs As API.OutXoaHoaDon
             Dim url As String = "http://invoice.example/api/Invoice/xoaboHD"
             Dim Json As String = Newtonsoft.Json.JsonConvert.SerializeObject(New With {inv_InvoiceAuth_id, sovb, ngayvb, ghi_chu})
             Dim resp As String = GetApi(url, Json)

@@ -73,8 +73,7 @@ Public Module mdlCommonViettel
 
         If Not String.IsNullOrEmpty(pzData) Then
             Using writer As New StreamWriter(objRequest.GetRequestStream())
-                Dim requestData As String = pzData
-                writer.Write(requestData)
+                writer.Write(pzData)
                 writer.Flush()
                 writer.Close()
             End Using
